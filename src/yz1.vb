@@ -1,0 +1,20 @@
+Public Class yz1
+    Dim AppPath As String = System.IO.Directory.GetCurrentDirectory()
+    Dim path As String = AppPath + "\test.ini"
+
+    '设置ini文件
+    Private Declare Function WritePrivateProfileString Lib "kernel32" Alias "WritePrivateProfileStringA" (ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpString As String, ByVal lpFileName As String) As Integer
+
+    Function WriteINI(ByVal Section As String, ByVal AppName As String, ByVal lpDefault As String, ByVal FileName As String) As Long
+
+        WriteINI = WritePrivateProfileString(Section, AppName, lpDefault, FileName)
+
+    End Function
+
+    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
+        WriteINI("passwd", "pw", TextBox1.Text, path)
+        MsgBox("设置完成", , "完成！")
+        Close()
+    End Sub
+
+End Class
