@@ -60,6 +60,7 @@ Partial Class PasswordVerifyForm
         Me.Controls.Add(Me.Button1)
         Me.Controls.Add(Me.TextBox1)
         Me.Name = "PasswordVerifyForm"
+        Me.ShowInTaskbar = False
         Me.Text = "密码验证"
         Me.ResumeLayout(False)
         Me.PerformLayout()

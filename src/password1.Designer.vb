@@ -51,6 +51,7 @@ Partial Class password1
         Me.Controls.Add(Me.Button1)
         Me.Controls.Add(Me.TextBox1)
         Me.Name = "password"
+        Me.ShowInTaskbar = False
         Me.Text = "密码"
         Me.ResumeLayout(False)
         Me.PerformLayout()
