@@ -33,8 +33,14 @@ Public Class PasswordVerifyForm
             Form1.Timer3.Enabled = False
             Dim ProcessInfo() As Process = Process.GetProcessesByName("xsafe")
             If ProcessInfo.Length > 0 Then
-                Dim pp As String = ProcessInfo(0).MainModule.FileName
-                ProcessInfo(0).Kill()
+                Try
+                    Dim pp As String = ProcessInfo(0).MainModule.FileName
+                Catch ex As System.ComponentModel.Win32Exception
+                End Try
+                Try
+                    ProcessInfo(0).Kill()
+                Catch ex As System.ComponentModel.Win32Exception
+                End Try
             End If
             Form1.Close()
             Me.Close()
