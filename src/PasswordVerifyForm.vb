@@ -34,10 +34,6 @@ Public Class PasswordVerifyForm
             Dim ProcessInfo() As Process = Process.GetProcessesByName("xsafe")
             If ProcessInfo.Length > 0 Then
                 Try
-                    Dim pp As String = ProcessInfo(0).MainModule.FileName
-                Catch ex As System.ComponentModel.Win32Exception
-                End Try
-                Try
                     ProcessInfo(0).Kill()
                 Catch ex As System.ComponentModel.Win32Exception
                 End Try
