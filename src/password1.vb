@@ -8,21 +8,21 @@ Public Class password1
     '设置ini文件
     Private Declare Function WritePrivateProfileString Lib "kernel32" Alias "WritePrivateProfileStringA" (ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpString As String, ByVal lpFileName As String) As Integer
 
-    Function GetINI(ByVal Section As String, ByVal AppName As String, ByVal lpDefault As String, ByVal FileName As String) As String
+    Function GetINI(ByVal Section As String, ByVal KeyName As String, ByVal lpDefault As String, ByVal FileName As String) As String
 
         Dim rtn As String
 
         rtn = Space(256)
 
-        GetPrivateProfileString(Section, AppName, lpDefault, rtn, Len(rtn), FileName)
+        GetPrivateProfileString(Section, KeyName, lpDefault, rtn, Len(rtn), FileName)
 
         GetINI = Microsoft.VisualBasic.Left(rtn, InStr(rtn, Chr(0)) - 1)
 
     End Function
 
-    Function WriteINI(ByVal Section As String, ByVal AppName As String, ByVal lpDefault As String, ByVal FileName As String) As Long
+    Function WriteINI(ByVal Section As String, ByVal KeyName As String, ByVal lpString As String, ByVal FileName As String) As Long
 
-        WriteINI = WritePrivateProfileString(Section, AppName, lpDefault, FileName)
+        WriteINI = WritePrivateProfileString(Section, KeyName, lpString, FileName)
 
     End Function
 

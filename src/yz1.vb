@@ -5,9 +5,9 @@ Public Class yz1
     '设置ini文件
     Private Declare Function WritePrivateProfileString Lib "kernel32" Alias "WritePrivateProfileStringA" (ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpString As String, ByVal lpFileName As String) As Integer
 
-    Function WriteINI(ByVal Section As String, ByVal AppName As String, ByVal lpDefault As String, ByVal FileName As String) As Long
+    Function WriteINI(ByVal Section As String, ByVal KeyName As String, ByVal lpString As String, ByVal FileName As String) As Long
 
-        WriteINI = WritePrivateProfileString(Section, AppName, lpDefault, FileName)
+        WriteINI = WritePrivateProfileString(Section, KeyName, lpString, FileName)
 
     End Function
 
