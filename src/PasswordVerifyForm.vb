@@ -1,6 +1,6 @@
 Public Class PasswordVerifyForm
-    Dim AppPath As String = System.IO.Directory.GetCurrentDirectory()
-    Dim path As String = AppPath + "\test.ini"
+    Dim CurrentDirectory As String = System.IO.Directory.GetCurrentDirectory()
+    Dim path As String = CurrentDirectory + "\test.ini"
 
 
     Private Declare Function GetPrivateProfileString Lib "kernel32" Alias "GetPrivateProfileStringA" (ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpDefault As String, ByVal lpReturnedString As String, ByVal nSize As Integer, ByVal lpFileName As String) As Integer

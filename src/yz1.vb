@@ -1,6 +1,6 @@
 Public Class yz1
-    Dim AppPath As String = System.IO.Directory.GetCurrentDirectory()
-    Dim path As String = AppPath + "\test.ini"
+    Dim CurrentDirectory As String = System.IO.Directory.GetCurrentDirectory()
+    Dim path As String = CurrentDirectory + "\test.ini"
 
     '设置ini文件
     Private Declare Function WritePrivateProfileString Lib "kernel32" Alias "WritePrivateProfileStringA" (ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpString As String, ByVal lpFileName As String) As Integer
